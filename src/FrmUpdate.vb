@@ -167,6 +167,10 @@ Public Class FrmUpdate
         Cursor = Cursors.WaitCursor
     End Sub
 
+    Public Sub ProgressBarRef(sender As Object, e As EventArgs) '刷新进度条，sender 为百分比
+        Prg.Value = sender
+    End Sub
+
     Private Function IsInFolder(baseFolder As String, filePath As String) As Boolean
         Try
             Dim baseFull As String = Path.GetFullPath(baseFolder).TrimEnd(Path.DirectorySeparatorChar) & Path.DirectorySeparatorChar
