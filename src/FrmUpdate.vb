@@ -107,10 +107,11 @@ Public Class FrmUpdate
 
 #Region "窗体事件"
     Private Sub BackgroundWorker1_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BackgroundWorker1.DoWork
+        Me.Invoke(New System.EventHandler(AddressOf UpdateStart), Me, EventArgs.Empty)
         For i = 0 To UpDateXml.SelectNodes("/Xml/Files/Itme").Count - 1
             DownUpdateFile("EasyintimerUpdate/" & UpDateXml.SelectNodes("/Xml/Files/Itme")(i).Attributes("Name").Value, True, UpdateFileLenth)
         Next
-        Me.Invoke(New System.EventHandler(AddressOf UpdateComplete))
+        Me.Invoke(New System.EventHandler(AddressOf UpdateComplete), Me, EventArgs.Empty)
         System.GC.Collect()
         Dim p As Process = Process.GetCurrentProcess()
         p.MinWorkingSet = New IntPtr(5)
@@ -220,7 +221,7 @@ Public Class FrmUpdate
 
             If ShowProgress Then '显示进度条
 
-                Me.Invoke(New EventHandler(AddressOf ProgressBarRef), 0)
+                Me.Invoke(New EventHandler(AddressOf ProgressBarRef), 0, EventArgs.Empty)
             End If
 
 
@@ -236,9 +237,9 @@ Public Class FrmUpdate
                 If n = 0 Then Exit While
                 Kaishiweizhi = Kaishiweizhi + n
                 Cuowuweizhi = Cuowuweizhi - n
-                ProgressValue += n
-                If ShowProgress Then
-                    Me.Invoke(New EventHandler(AddressOf ProgressBarRef), CInt(ProgressValue / UpdateFileLenth * 100))
+                If ShowProgress Then '只计升级文件的字节，不计升级配置文件
+                    ProgressValue += n
+                    Me.Invoke(New EventHandler(AddressOf ProgressBarRef), CInt(ProgressValue / UpdateFileLenth * 100), EventArgs.Empty)
                 End If
                 Dim ReadK As Single = Kaishiweizhi / 1024 '从字节变成K
                 Dim AllK As Single = Buffer.Length / 1024 '从字节变成K
