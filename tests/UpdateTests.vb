@@ -10,6 +10,7 @@ Public Class UpdateTests
     Private ReadOnly Requests As New List(Of String)
     Private Listener As Net.HttpListener
     Private Exited As Boolean
+    Private AfterMessages As String '消息框之后：Cancel 或 Close
 
     Public Sub New()
         Directory.CreateDirectory(AppDir)
@@ -48,6 +49,7 @@ Public Class UpdateTests
         Info.EnvironmentVariables("MONO_IOMAP") = "all"
         Info.EnvironmentVariables("Temp") = TempDir
         Info.EnvironmentVariables("UPDATE_EXE") = Path.Combine(AppDir, "Update.exe")
+        Info.EnvironmentVariables("UPDATE_THEN") = AfterMessages
         Dim Lines As New Concurrent.ConcurrentQueue(Of String)
         Using Updater As Process = Process.Start(Info)
             AddHandler Updater.OutputDataReceived, Sub(sender, e) Lines.Enqueue(e.Data)
@@ -118,6 +120,18 @@ Public Class UpdateTests
         Assert.True(File.Exists(Path.Combine(TempDir, "InTemp.txt")))
         Assert.False(File.Exists(Path.Combine(Root, "InTemp.txt")))
         Assert.False(File.Exists(Path.Combine(Root, "Outside.txt")))
+    End Sub
+
+    <Fact>
+    Public Sub CancelExitsAndClosingTheWindowDeletesTheDownloadFolder()
+        ServeList("", "MainApp.exe", "Help.txt") '空的 Ver：提示后窗体留着
+        For Each Action As String In {"Cancel", "Close"}
+            Directory.CreateDirectory(Path.Combine(TempDir, "EasyintimerUpdate"))
+            AfterMessages = Action
+            Run("Easyintimer Update")
+            Assert.True(Exited)
+        Next
+        Assert.False(Directory.Exists(Path.Combine(TempDir, "EasyintimerUpdate")))
     End Sub
 
     <Fact>
