@@ -13,6 +13,7 @@ Module Host
         Dim Watcher As New Threading.Thread(
             Sub()
                 Dim Shown As New List(Of Form)
+                Dim Action As String = Environment.GetEnvironmentVariable("UPDATE_THEN")
                 Do
                     Threading.Thread.Sleep(100)
                     Try
@@ -25,7 +26,6 @@ Module Host
                         Next
                         '消息框都关掉以后，按 UPDATE_THEN 点“取消”（Cancel）或关闭窗体（Close）
                         Dim Main As Form = Forms.FirstOrDefault(Function(Frm) Frm.Name = "FrmUpdate")
-                        Dim Action As String = Environment.GetEnvironmentVariable("UPDATE_THEN")
                         If Action <> "" AndAlso Shown.Count > 0 AndAlso Boxes.Length = 0 AndAlso Main IsNot Nothing Then
                             Main.BeginInvoke(If(Action = "Close", New MethodInvoker(AddressOf Main.Close), AddressOf CType(Main.Controls("BtnUpdate"), Button).PerformClick))
                         End If

@@ -8,7 +8,6 @@ Public Class UpdateTests
     Private ReadOnly TempDir As String = Path.Combine(Root, "temp")
     Private ReadOnly Site As New Dictionary(Of String, Byte()) '网址路径 → 内容；为空时网站不开
     Private ReadOnly Requests As New List(Of String)
-    Private Listener As Net.HttpListener
     Private Exited As Boolean
     Private AfterMessages As String '消息框之后：Cancel 或 Close
 
@@ -19,7 +18,6 @@ Public Class UpdateTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Listener?.Close()
         Directory.Delete(Root, True)
     End Sub
 
@@ -36,6 +34,7 @@ Public Class UpdateTests
         Probe.Stop()
         File.WriteAllText(Path.Combine(AppDir, "Update.exe.config"), "<configuration><appSettings><add key=""Url"" value=""" & Url &
             """/><add key=""Updatepath"" value=""Update.xml""/></appSettings></configuration>")
+        Dim Listener As Net.HttpListener = Nothing
         If Site.Count > 0 Then
             Listener = New Net.HttpListener
             Listener.Prefixes.Add(Url)
