@@ -200,6 +200,7 @@ Public Class FrmUpdate
 
     Public Sub DownUpdateFile(FileStr As String, ShowProgress As Boolean, Optional UpdateFileLenth As Long = 0) '更新升级
         Dim TotalLenth As Long = 0
+        Dim Res As System.Net.WebResponse = Nothing
         Try
             FileStr = FileStr.Replace("\", "/")
             If Microsoft.VisualBasic.Right(UCase(FileStr), 4) = ".EXE" Then FileStr = FileStr.Replace(".exe", ".ms")
@@ -210,7 +211,7 @@ Public Class FrmUpdate
             End If
 
             Dim Req As System.Net.WebRequest = System.Net.WebRequest.Create(Url & FileStr)
-            Dim Res As System.Net.WebResponse = Req.GetResponse()
+            Res = Req.GetResponse()
             Dim ResStream As Stream
 
             TotalLenth = Res.ContentLength
@@ -245,19 +246,22 @@ Public Class FrmUpdate
                 Dim AllK As Single = Buffer.Length / 1024 '从字节变成K
                 Dim Percent As Integer = Convert.ToInt32((ReadK / AllK) * 100)
             End While
+            If Cuowuweizhi > 0 Then Throw New System.Net.WebException() '连接中断，未收到全部字节
             FileStr = FileStr.Replace("/", "\")
 
             CreateDirtory(TempPath & FileStr)
 
-            Dim fsdest As FileStream = New FileStream(TempPath & FileStr, FileMode.Create, FileAccess.Write)
-            fsdest.Write(Buffer, 0, Buffer.Length)
+            Using fsdest As FileStream = New FileStream(TempPath & FileStr, FileMode.Create, FileAccess.Write)
+                fsdest.Write(Buffer, 0, Buffer.Length)
+            End Using
 
             ResStream.Close()
             sr.Close()
-            fsdest.Close()
         Catch ex As System.Net.WebException
             MsgBox("无法下载更新配置文件，还请确认网络是否连接！" & FileStr, vbExclamation)
             Application.Exit()
+        Finally
+            If Res IsNot Nothing Then Res.Close()
         End Try
 
 

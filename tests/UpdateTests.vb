@@ -7,6 +7,7 @@ Public Class UpdateTests
     Private ReadOnly AppDir As String = Path.Combine(Root, "app")
     Private ReadOnly TempDir As String = Path.Combine(Root, "temp")
     Private ReadOnly Site As New Dictionary(Of String, Byte()) '网址路径 → 内容；为空时网站不开
+    Private ReadOnly Stated As New Dictionary(Of String, Long) '网址路径 → 报出的长度，多于所发的字节
     Private ReadOnly Requests As New List(Of String)
     Private Exited As Boolean
     Private AfterMessages As String '消息框之后：Cancel 或 Close
@@ -74,12 +75,12 @@ Public Class UpdateTests
                     Requests.Add(Name)
                 End SyncLock
                 If Site.ContainsKey(Name) Then
-                    Context.Response.ContentLength64 = Site(Name).Length
+                    Context.Response.ContentLength64 = If(Stated.ContainsKey(Name), Stated(Name), Site(Name).Length)
                     If Context.Request.HttpMethod <> "HEAD" Then Context.Response.OutputStream.Write(Site(Name), 0, Site(Name).Length)
                 Else
                     Context.Response.StatusCode = 404
                 End If
-                Context.Response.Close()
+                If Stated.ContainsKey(Name) Then Context.Response.Abort() Else Context.Response.Close()
             Loop
         Catch ex As Exception '网站已关
         End Try
@@ -155,6 +156,10 @@ Public Class UpdateTests
         ServeList("", "MainApp.exe", "Help.txt")
         Site("/EasyintimerUpdate/Help.txt") = Text.Encoding.UTF8.GetBytes("help 2.1")
         Shows("对不起,未能获取最新版本信息!")
+        ServeList("2.1", "MainApp.exe", "Help.txt")
+        Stated("/EasyintimerUpdate/Help.txt") = 100 '连接在全部字节到达前断开
+        Shows("无法下载更新配置文件，还请确认网络是否连接！EasyintimerUpdate/Help.txt")
+        Assert.False(File.Exists(Path.Combine(TempDir, "EasyintimerUpdate", "Help.txt")))
         ServeList("2.1", "MainApp.exe")
         Shows("没有获取更新文件列表，程序退出!")
         Assert.False(File.Exists(Path.Combine(AppDir, "Help.txt")))
