@@ -8,12 +8,13 @@ Public Class FrmUpdate
     Dim OriginalLocation As Point
     Dim MoveToPoint As Point
     Private Sub FrmUpdate_Paint(sender As Object, e As System.Windows.Forms.PaintEventArgs) Handles Me.Paint
-        Dim G As Graphics = Me.CreateGraphics()
+        Dim G As Graphics = e.Graphics
         Dim pen As New Pen(Color.DarkGray, 0.5) '重新申明pen，不然不会出现边线  
         G.DrawLine(pen, 0, 0, 0, 286)
         G.DrawLine(pen, 0, 0, 405, 0)
         G.DrawLine(pen, 0, 286, 405, 286)
         G.DrawLine(pen, 405, 0, 405, 286)
+        pen.Dispose()
     End Sub
 
     Private Sub FrmUpdate_MouseDown(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles Me.MouseDown
@@ -94,6 +95,7 @@ Public Class FrmUpdate
         If UpDateXml.SelectNodes("/Xml/Files/Itme").Count <= 0 Then
             MessageBox.Show("没有获取更新文件列表，程序退出!")
             Application.Exit()
+            Exit Sub
         End If
         Try
             BackgroundWorker1.CancelAsync()
@@ -155,11 +157,11 @@ Public Class FrmUpdate
 
     Public Sub CopyFile(sourcePath As String, objPath As String)
         Try
-            If Microsoft.VisualBasic.Right(UCase(sourcePath), 4) = ".EXE" Then sourcePath = sourcePath.Replace(".exe", ".ms")
+            If Microsoft.VisualBasic.Right(UCase(sourcePath), 4) = ".EXE" Then sourcePath = Replace(sourcePath, ".exe", ".ms", Compare:=CompareMethod.Text)
             If FileTrue(sourcePath) = False Then Exit Sub
             System.IO.File.Copy(sourcePath, objPath, True)
         Catch ex As Exception
-            MsgBox(ex.Message)
+            Throw
         End Try
     End Sub
 #End Region
@@ -203,7 +205,7 @@ Public Class FrmUpdate
         Dim Res As System.Net.WebResponse = Nothing
         Try
             FileStr = FileStr.Replace("\", "/")
-            If Microsoft.VisualBasic.Right(UCase(FileStr), 4) = ".EXE" Then FileStr = FileStr.Replace(".exe", ".ms")
+            If Microsoft.VisualBasic.Right(UCase(FileStr), 4) = ".EXE" Then FileStr = Replace(FileStr, ".exe", ".ms", Compare:=CompareMethod.Text)
 
             If Not IsInFolder(TempPath, TempPath & FileStr.Replace("/", "\")) Then
                 MsgBox("获取升级文件信息出错！", MsgBoxStyle.Exclamation)

@@ -14,7 +14,7 @@ Module ModUpdate
         Dim TotalLenth As Long = 0
         For Each Name As String In FileStr
             Name = Name.Replace("\", "/")
-            If Microsoft.VisualBasic.Right(UCase(Name), 4) = ".EXE" Then Name = Name.Replace(".exe", ".ms")
+            If Microsoft.VisualBasic.Right(UCase(Name), 4) = ".EXE" Then Name = Replace(Name, ".exe", ".ms", Compare:=CompareMethod.Text)
             Dim Req As System.Net.WebRequest = System.Net.WebRequest.Create(Url & Name)
             Req.Method = "HEAD"
             Using Res As System.Net.WebResponse = Req.GetResponse()
