@@ -155,14 +155,10 @@ Public Class FrmUpdate
         End Try
     End Sub
 
-    Public Sub CopyFile(sourcePath As String, objPath As String)
-        Try
-            If Microsoft.VisualBasic.Right(UCase(sourcePath), 4) = ".EXE" Then sourcePath = Replace(sourcePath, ".exe", ".ms", Compare:=CompareMethod.Text)
-            If FileTrue(sourcePath) = False Then Exit Sub
-            System.IO.File.Copy(sourcePath, objPath, True)
-        Catch ex As Exception
-            Throw
-        End Try
+    Public Sub CopyFile(sourcePath As String, objPath As String) '出错时由 UpdateComplete 提示并停止升级
+        If Microsoft.VisualBasic.Right(UCase(sourcePath), 4) = ".EXE" Then sourcePath = Replace(sourcePath, ".exe", ".ms", Compare:=CompareMethod.Text)
+        If FileTrue(sourcePath) = False Then Exit Sub
+        System.IO.File.Copy(sourcePath, objPath, True)
     End Sub
 #End Region
 
