@@ -58,7 +58,12 @@ Public Class UpdateTests
             Do Until Updater.WaitForExit(200) OrElse Now > Deadline OrElse (WaitFor IsNot Nothing AndAlso Lines.Contains(WaitFor))
             Loop
             Exited = Updater.HasExited
-            If Not Exited Then Updater.Kill()
+            If Not Exited Then
+                Try
+                    Updater.Kill()
+                Catch ex As Exception When Updater.HasExited '在此期间已自行退出
+                End Try
+            End If
             Updater.WaitForExit()
         End Using
         Listener?.Close()
@@ -80,7 +85,12 @@ Public Class UpdateTests
                 Else
                     Context.Response.StatusCode = 404
                 End If
-                If Stated.ContainsKey(Name) Then Context.Response.Abort() Else Context.Response.Close()
+                If Stated.ContainsKey(Name) Then '停一秒再断开，断开时窗体已画完
+                    Threading.Thread.Sleep(1000)
+                    Context.Response.Abort()
+                Else
+                    Context.Response.Close()
+                End If
             Loop
         Catch ex As Exception '网站已关
         End Try
