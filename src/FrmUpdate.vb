@@ -225,7 +225,6 @@ Public Class FrmUpdate
 
 
             ResStream = Res.GetResponseStream()
-            Dim sr As New StreamReader(ResStream)
             Dim Buffer As Byte() = New Byte(TotalLenth - 1) {}  '字节数组定义
             Dim Cuowuweizhi As Integer = Buffer.Length '发生错误时的位数
             Dim Kaishiweizhi As Integer = 0 '读流开始的位置
@@ -240,9 +239,6 @@ Public Class FrmUpdate
                     ProgressValue += n
                     Me.Invoke(New EventHandler(AddressOf ProgressBarRef), CInt(ProgressValue / UpdateFileLenth * 100), EventArgs.Empty)
                 End If
-                Dim ReadK As Single = Kaishiweizhi / 1024 '从字节变成K
-                Dim AllK As Single = Buffer.Length / 1024 '从字节变成K
-                Dim Percent As Integer = Convert.ToInt32((ReadK / AllK) * 100)
             End While
             If Cuowuweizhi > 0 Then Throw New System.Net.WebException() '连接中断，未收到全部字节
             FileStr = FileStr.Replace("/", "\")
@@ -254,7 +250,6 @@ Public Class FrmUpdate
             End Using
 
             ResStream.Close()
-            sr.Close()
         Catch ex As System.Net.WebException
             MsgBox("无法下载更新配置文件，还请确认网络是否连接！" & FileStr, vbExclamation)
             Application.Exit()
