@@ -79,7 +79,7 @@ Public Class FrmUpdate
             If NewVerStr <> "" Then
                 BackgroundWorker1.WorkerSupportsCancellation = True '设置可以取消
                 RunThread()
-                Prg.Value() = 10
+                Prg.Value = 10
             Else
                 MessageBox.Show("对不起,未能获取最新版本信息!")
                 Exit Sub
@@ -115,8 +115,7 @@ Public Class FrmUpdate
         Next
         Me.Invoke(New System.EventHandler(AddressOf UpdateComplete), Me, EventArgs.Empty)
         System.GC.Collect()
-        Dim p As Process = Process.GetCurrentProcess()
-        p.MinWorkingSet = New IntPtr(5)
+        Process.GetCurrentProcess().MinWorkingSet = New IntPtr(5)
     End Sub
 
 #End Region
@@ -139,9 +138,8 @@ Public Class FrmUpdate
     End Sub
 
     Private Sub Startexe()
-        Dim AppFileStr As String = AppPath
         Try
-            Dim RunExeStr As String = AppFileStr & UpDateXml.SelectNodes("/Xml/RunExe").Item(0).InnerText
+            Dim RunExeStr As String = AppPath & UpDateXml.SelectNodes("/Xml/RunExe").Item(0).InnerText
             If IsInFolder(AppPath, RunExeStr) Then
                 Process.Start(RunExeStr)
             End If
