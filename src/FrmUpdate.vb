@@ -224,21 +224,21 @@ Public Class FrmUpdate
 
             ResStream = Res.GetResponseStream()
             Dim Buffer As Byte() = New Byte(TotalLenth - 1) {}  '字节数组定义
-            Dim Cuowuweizhi As Integer = Buffer.Length '发生错误时的位数
+            Dim Shengyuzijie As Integer = Buffer.Length '尚未读到的字节数
             Dim Kaishiweizhi As Integer = 0 '读流开始的位置
 
             While (TotalLenth > 0)
                 Application.DoEvents()
-                Dim n As Integer = ResStream.Read(Buffer, Kaishiweizhi, Cuowuweizhi)
+                Dim n As Integer = ResStream.Read(Buffer, Kaishiweizhi, Shengyuzijie)
                 If n = 0 Then Exit While
                 Kaishiweizhi = Kaishiweizhi + n
-                Cuowuweizhi = Cuowuweizhi - n
+                Shengyuzijie = Shengyuzijie - n
                 If ShowProgress Then '只计升级文件的字节，不计升级配置文件
                     ProgressValue += n
                     Me.Invoke(New EventHandler(AddressOf ProgressBarRef), CInt(ProgressValue / UpdateFileLenth * 100), EventArgs.Empty)
                 End If
             End While
-            If Cuowuweizhi > 0 Then Throw New System.Net.WebException() '连接中断，未收到全部字节
+            If Shengyuzijie > 0 Then Throw New System.Net.WebException() '连接中断，未收到全部字节
             FileStr = FileStr.Replace("/", "\")
 
             CreateDirtory(TempPath & FileStr)
